@@ -19,6 +19,9 @@
             $('.tab').removeClass('active');
             $('#' + tab).addClass('active');
         }
+        function pageLoad() {
+            CheckActive();
+        }
         function ShowTab(value) {
             $('#hidverification').val(value);
             $('#btnshow').click();
@@ -65,12 +68,12 @@
             });
         }
     </script>
+    <div id="divMessage" style="display: none"></div>
     <asp:UpdateProgress ID="divLoadMessage" runat="server" AssociatedUpdatePanelID="UpdatePanel1">
         <ProgressTemplate>Loading...</ProgressTemplate>
     </asp:UpdateProgress>
-    <asp:UpdatePanel ID="UpdatePanel1" runat="server">
+    <asp:UpdatePanel ID="UpdatePanel1" runat="server" ClientIDMode="AutoID">
         <ContentTemplate>
-            <div id="divMessage" style="display: none"></div>
             <input type="hidden" id="hidbmcslno" runat="server" />
             <input type="hidden" id="hidbillno" runat="server" />
             <input type="hidden" id="hdnSlno" runat="server" />

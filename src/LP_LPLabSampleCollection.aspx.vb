@@ -692,7 +692,7 @@ Partial Class LP_LPLabSampleCollection
             End If
         Next
 
-        If CheckSel.Count = Totcnt Then
+        If CheckSel.Count = Totcnt - 1 Then
             _genFn.RunScript(Me, "ShowError('Error','Please select a procedure')", False)
             Return False
         End If
@@ -985,6 +985,7 @@ Partial Class LP_LPLabSampleCollection
 
 
                     For Each dr As DataRow In dtSampleCol.Rows
+                        BarCodeDto = New SampleCollectionPrintDto
                         Dim alphdr() As DataRow
                         Dim AlChar As String = ""
                         alphdr = dtSampleCont.Select("[SM_CODE]='" & dr("SM_CODE") & "'")

@@ -38,8 +38,8 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         ''' <summary>Splits a list the page builds, such as '12','13', back into its values.</summary>
-        Public Function SplitQuotedList(ByVal List As String) As String()
-            Return Regex.Matches(List, "'((?:[^']|'')*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value.Replace("''", "'")).ToArray()
+        Public Function SplitQuotedList(ByVal List As String) As List(Of String)
+            Return Regex.Matches(List, "'((?:[^']|'')*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value.Replace("''", "'")).ToList()
         End Function
 
         ''' <summary>Undoes the page's doubling of quotes in filter text.</summary>

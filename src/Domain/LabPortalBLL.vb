@@ -63,7 +63,7 @@ Namespace Cylaza.Mediware.CAS.Domain
                 "r.pr_slno::text AS ""BM_NO"", r.pr_cacr AS ""BMC_CACR"", p.ptc_prefix AS ""Prefix"", r.pr_ipop AS ""BMC_IPOP"", t.pg_alias AS ""PGC_ALIAS"", " &
                 "s.smc_date AS ""SMC_DATE"", t.pd_barcodechar AS ""PDC_BARCODECHAR"", COALESCE(d.do_name, '') AS ""DOC_NAME"", p.ptc_servno AS ""PTC_SERVNO"", " &
                 "t.sm_code AS ""SM_CODE"", t.pd_alias AS ""MAINALIAS"" " & ItemsSql & "LEFT JOIN doctor d ON d.do_code = r.do_code " &
-                "WHERE r.pr_slno::text = ANY(@p0) AND s.smc_id IS NOT NULL ORDER BY ""BMC_SLNO"", ""SMC_DATE""",
+                "WHERE r.pr_slno::text = ANY(@p0) AND s.smc_id IS NOT NULL ORDER BY ""BMC_SLNO"", ""SMC_DATE"", ""MAINALIAS""",
                 SplitQuotedList(PrSlnoList))
         End Function
 
