@@ -19,13 +19,13 @@ start() {
     mkdir -p App_Data
     local cluster
     cluster=$(pg_lsclusters -h | head -n 1 | awk '{print $1, $2}')
-    pg_ctlcluster $cluster start 2>/dev/null || true
+    pg_ctlcluster $cluster start >/dev/null 2>&1 || true
     if ! su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname = 'labportal'\"" | grep -q 1; then
         su postgres -c "psql -q -c \"CREATE ROLE labportal LOGIN PASSWORD 'labportal'\" -c 'CREATE DATABASE labportal OWNER labportal'"
         PGPASSWORD=labportal psql -h 127.0.0.1 -U labportal -d labportal -q -v ON_ERROR_STOP=1 -f db/schema.sql
     fi
     pkill -f fastcgi-mono-server4 || true
-    nginx -s stop 2>/dev/null || true
+    pkill -f "App_Data/nginx.conf" || true
     sleep 1
     PATH="$ROOT/stubs:$PATH" nohup fastcgi-mono-server4 /applications=/:"$ROOT" /socket=tcp:127.0.0.1:9000 >App_Data/fastcgi.log 2>&1 &
     cat >App_Data/nginx.conf <<CONF
