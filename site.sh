@@ -31,6 +31,7 @@ start() {
     cat >App_Data/nginx.conf <<CONF
 events {}
 pid $ROOT/App_Data/nginx.pid;
+error_log $ROOT/App_Data/nginx.error.log;
 http {
     include /etc/nginx/mime.types;
     access_log off;
