@@ -1,6 +1,11 @@
 ''' <summary>The sample collection page's jobs, driven over HTTP against the running site.</summary>
 Public Class SampleCollectionTests
 
+    ''' <summary>The day Offset days from today as the page writes it.</summary>
+    Private Shared Function Day(ByVal Offset As Integer) As String
+        Return Date.Today.AddDays(Offset).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
     <Fact>
     Public Sub OpeningThePage_ListsTodaysPendingRequestsAndTheRejectedBadge()
         Assert.Contains("stubs/SignIn.aspx", Site.RedirectOf(Site.PageUrl))
@@ -15,7 +20,7 @@ Public Class SampleCollectionTests
 
         Dim Browser As New Site
         Browser.SignIn(Clinic)
-        Dim Today As String = Date.Now.ToString("dd/MM/yyyy")
+        Dim Today As String = Day(0)
         Assert.Equal(Today, Browser.Value("txtFdate"))
         Assert.Equal(Today, Browser.Value("txtTdate"))
         Assert.Equal({Today1, Today2}, Browser.ListedRequests())
@@ -47,7 +52,7 @@ Public Class SampleCollectionTests
         Assert.Equal({VikramToday}, Browser.ListedRequests())
         Browser.PostBack("btnshow", ("txtrefclinicmrnno", ""), ("txtsampleno", SampleNo))
         Assert.Equal({VikramToday}, Browser.ListedRequests())
-        Browser.PostBack("btnshow", ("txtsampleno", ""), ("txtFdate", Date.Now.AddDays(-3).ToString("dd/MM/yyyy")), ("txtTdate", Date.Now.AddDays(-1).ToString("dd/MM/yyyy")))
+        Browser.PostBack("btnshow", ("txtsampleno", ""), ("txtFdate", Day(-3)), ("txtTdate", Day(-1)))
         Assert.Equal({MeeraEarlier}, Browser.ListedRequests())
     End Sub
 
@@ -55,10 +60,10 @@ Public Class SampleCollectionTests
     Public Sub Search_FromLaterThanTo_WarnsAndResetsBothDatesToToday()
         Dim Browser As New Site
         Browser.SignIn(NewClinic())
-        Browser.PostBack("btnshow", ("txtFdate", Date.Now.AddDays(2).ToString("dd/MM/yyyy")))
+        Browser.PostBack("btnshow", ("txtFdate", Day(2)))
         Assert.Contains("ShowError('Warning','From date should not be greater than To date')", Browser.Html)
-        Assert.Equal(Date.Now.ToString("dd/MM/yyyy"), Browser.Value("txtFdate"))
-        Assert.Equal(Date.Now.ToString("dd/MM/yyyy"), Browser.Value("txtTdate"))
+        Assert.Equal(Day(0), Browser.Value("txtFdate"))
+        Assert.Equal(Day(0), Browser.Value("txtTdate"))
     End Sub
 
     <Fact>
@@ -160,7 +165,7 @@ Public Class SampleCollectionTests
 
         Assert.Equal("", Browser.CallMethod("BarCodePrint", "SubData", Rows))
         Dim BloodSample As String = CStr(Scalar("SELECT smc_slno FROM sample WHERE pr_slno = @p0 AND sub_pdcode = 'THB'", Request))
-        Assert.Equal(Patient & "|Mr.Label Patient|" & (Date.Today.Year - 1990 - If(Date.Today.DayOfYear = 1, 1, 0)) & "Y|Male|Cash|OP|1|Duty Doctor|SVC1|" & Date.Today.ToString("yyyy-MM-dd"),
+        Assert.Equal(Patient & "|Mr.Label Patient|" & (Date.Today.Year - 1990) & "Y|Male|Cash|OP|1|Duty Doctor|SVC1|" & Date.Today.ToString("yyyy-MM-dd"),
             CStr(Scalar("SELECT concat_ws('|', pt_no, ptc_name, age, gender, bill_type, patient_type, no_copy, doc_name, service_no, sample_date::date) FROM barcode_print WHERE sample_no = @p0", BloodSample)))
         Assert.Equal(1L, Scalar("SELECT count(*) FROM barcode_print WHERE bmc_slno = @p0", CStr(OtherRequest)))
         Assert.Equal(3L, Scalar("SELECT count(*) FROM barcode_print WHERE bmc_slno IN (@p0, @p1)", CStr(Request), CStr(OtherRequest)))

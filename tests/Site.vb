@@ -98,6 +98,6 @@ Public Class Site
     Public Shared Sub SetAppSetting(ByVal Key As String, ByVal NewValue As String)
         Dim ConfigPath As String = Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "web.config")
         File.WriteAllText(ConfigPath, Regex.Replace(File.ReadAllText(ConfigPath), "(key=""" & Key & """ value="")[^""]*", "${1}" & NewValue))
-        Threading.Thread.Sleep(2000)
+        Threading.Thread.Sleep(5000)
     End Sub
 End Class
