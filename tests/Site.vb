@@ -12,8 +12,8 @@ Public Class Site
     Private ReadOnly Client As New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer})
     Public Html As String
 
-    Public Sub SignIn(ByVal Clinic As String, Optional ByVal LbCode As String = "")
-        Html = Client.GetStringAsync(BaseUrl & "stubs/SignIn.aspx?UserCode=TESTER&HoCode=MH01&LPRHCode=" & Clinic & "&LbCode=" & LbCode).Result
+    Public Sub SignIn(ByVal Clinic As String)
+        Html = Client.GetStringAsync(BaseUrl & "stubs/SignIn.aspx?UserCode=TESTER&HoCode=MH01&LPRHCode=" & Clinic).Result
     End Sub
 
     ''' <summary>Opens the page without following a redirect; returns where it sends the user, or "".</summary>
