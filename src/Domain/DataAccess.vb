@@ -39,7 +39,7 @@ Namespace Cylaza.Mediware.CAS.Domain
 
         ''' <summary>Splits a list the page builds, such as '12','13', back into its values.</summary>
         Public Function SplitQuotedList(ByVal List As String) As List(Of String)
-            Return Regex.Matches(List, "'((?:[^']|'')*)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value.Replace("''", "'")).ToList()
+            Return Regex.Matches(List, "'((?:[^']|'')*)'").Cast(Of Match)().Select(Function(m) Undouble(m.Groups(1).Value)).ToList()
         End Function
 
         ''' <summary>Undoes the page's doubling of quotes in filter text.</summary>
