@@ -111,7 +111,7 @@
                             <input type="hidden" id="hidPrSlno" runat="server" value='<%# Eval("PR_SLNO") %>' />
                             <input type="hidden" id="hidPatientNo" runat="server" value='<%# Eval("PT_NO") %>' /></td>
                         <td><%# Eval("PR_SLNO") %></td><td><%# Eval("PR_DATE", "{0:dd/MM/yyyy}") %></td><td><%# Eval("PT_NO") %></td>
-                        <td><%# TrimData(Eval("PTC_NAME")) %></td><td><%# Eval("SampleCount") %> / <%# Eval("ActualCount") %></td></tr>
+                        <td><%# HttpUtility.HtmlEncode(TrimData(Eval("PTC_NAME"))) %></td><td><%# Eval("SampleCount") %> / <%# Eval("ActualCount") %></td></tr>
                 </ItemTemplate>
                 <FooterTemplate></table></FooterTemplate>
             </asp:Repeater>
@@ -140,13 +140,13 @@
                     <asp:Repeater ID="RptSample" runat="server">
                         <ItemTemplate>
                             <tr class="delrow"><td><input type="checkbox" class="chkDel" /></td><td><%# Eval("SMC_SLNO") %></td><td><%# Eval("SAMPLE") %></td>
-                                <td><%# Eval("PT_NO") %> <%# Eval("PTC_NAME") %>
+                                <td><%# Eval("PT_NO") %> <%# HttpUtility.HtmlEncode(Eval("PTC_NAME")) %>
                                     <input type="hidden" class="BillSlno" value="<%# Eval("PR_SLNO") %>" />
                                     <input type="hidden" class="MainPdCode" value="<%# Eval("PD_CODE") %>" />
                                     <input type="hidden" class="SubPdCode" value="<%# Eval("TSC_PDCODESUB") %>" />
                                     <input type="hidden" class="BillCnt" value="<%# Eval("PRN_ITEMSLNO") %>" />
                                     <input type="hidden" class="SampleNo" value="<%# Eval("SMC_SLNO") %>" />
-                                    <input type="hidden" class="PatientName" value="<%# Eval("PTC_NAME") %>" />
+                                    <input type="hidden" class="PatientName" value="<%# HttpUtility.HtmlEncode(Eval("PTC_NAME")) %>" />
                                     <input type="hidden" class="PatientID" value="<%# Eval("PT_NO") %>" />
                                     <input type="hidden" class="Sampledate" value="<%# Eval("SMC_DATE", "{0:dd/MM/yyyy hh:mm:ss tt}") %>" />
                                     <input type="hidden" class="SampleName" value="<%# Eval("SAMPLE") %>" /></td></tr>

@@ -227,6 +227,7 @@ Partial Class LP_LPLabSampleCollection
         Catch ex As Exception
             Dim oGenFn As New GenFunction
             oGenFn.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            oGenFn.RunScript(Me, "ShowError('Warning','Error on loading results ');", True)
         End Try
     End Sub
     Private Sub DrawTest(ByVal DtData As DataTable, Optional ByVal DtSub As DataTable = Nothing)
@@ -332,7 +333,7 @@ Partial Class LP_LPLabSampleCollection
 
                         btcell.ColumnSpan = "9"
 
-                        btcell.Text = "<div style='float:left;'> <b>Patient ID </b>" & DtHead.Rows(i)("PT_NO") & " -  " & "</div>" & "<div style='margin-left: 5px;max-width:150px;overflow:hidden;text-overflow:ellipsis;float:left;' title='" & DtHead.Rows(i)("PTC_NAME").ToString & "'>" & DtHead.Rows(i)("PTC_NAME").ToString & "</div>"
+                        btcell.Text = "<div style='float:left;'> <b>Patient ID </b>" & DtHead.Rows(i)("PT_NO") & " -  " & "</div>" & "<div style='margin-left: 5px;max-width:150px;overflow:hidden;text-overflow:ellipsis;float:left;' title='" & HttpUtility.HtmlEncode(DtHead.Rows(i)("PTC_NAME").ToString) & "'>" & HttpUtility.HtmlEncode(DtHead.Rows(i)("PTC_NAME").ToString) & "</div>"
                         [thRow].Controls.Add(btcell)
                         tbl.Controls.Add([thRow])
 
@@ -657,6 +658,7 @@ Partial Class LP_LPLabSampleCollection
 
         Catch ex As Exception
             _genFn.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFn.RunScript(Me, "ShowError('Error','Failed to Generate Sample Number.')", False)
         End Try
     End Sub
     Public Function TrimData(ByVal Val As Object) As String
@@ -1133,7 +1135,10 @@ Partial Class LP_LPLabSampleCollection
                     MasterType = CType(tbl.FindControl("hidMainpdcode_" + CStr(row)), HtmlInputHidden).Value
                 End If
             Next
-            lPBLL.SaveBillingDetail("", billingDtoList, DtlCode)
+            If lPBLL.SaveBillingDetail("", billingDtoList, DtlCode) = "" Then
+                genFn.RunScript(Me, "ShowError('Error','Please select a procedure')", False)
+                Exit Sub
+            End If
             genFn.RunScript(Me, "ShowError('Info','Data Saved Successfully');", False)
             LoadRequestDetails()
             plhtests.Controls.Clear()
@@ -1141,6 +1146,7 @@ Partial Class LP_LPLabSampleCollection
 
         Catch ex As Exception
             genFn.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            genFn.RunScript(Me, "ShowError('Error','Failed to Save Data');", False)
         End Try
     End Sub
 End Class

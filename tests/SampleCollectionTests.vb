@@ -98,7 +98,7 @@ Public Class SampleCollectionTests
     <Fact>
     Public Sub TickingRequests_ShowsTheirTestsAndSamples()
         Dim Clinic As String = NewClinic()
-        Dim Asha As String = NewPatient("Asha Test"), Binu As String = NewPatient("Binu Test")
+        Dim Asha As String = NewPatient("Asha D'Souza"), Binu As String = NewPatient("Binu Test")
         Dim Pending As Integer = NewRequest(Clinic, Asha, 0, "TCBC", "TCBC2", "TURE")
         Dim Generated As Integer = NewRequest(Clinic, Binu, 0, "TGLU")
         Dim SampleNo As String = AddSample(Generated, DBNull.Value)
@@ -107,7 +107,7 @@ Public Class SampleCollectionTests
 
         Browser.PostBack("btdummy", (Browser.RequestTick(Pending), "on"))
         Assert.Contains("<b>Patient ID </b>" & Asha, Browser.Html)
-        Assert.Contains("title='Asha Test'", Browser.Html)
+        Assert.Contains("title='Asha D&#39;Souza'>Asha D&#39;Souza</div>", Browser.Html)
         Assert.Matches("(?s)title=""Blood"">Blood</span>.*?title=""Blood Count"".*?title=""Haemoglobin"".*?>4H<", Browser.Html)
         ' TCBC: THB, TWBC; TCBC2: TGLU, THB (standing twice: not ticked); TURE
         Dim Ticks = Browser.Inputs().Where(Function(i) i.Name.Contains("ChkGenSlno_")).Select(Function(i) i.Checked).ToList()
@@ -184,7 +184,7 @@ Public Class SampleCollectionTests
     <Fact>
     Public Sub DeleteSampleNumbers_RemovesAndLogsThem()
         Dim Clinic As String = NewClinic()
-        Dim Request As Integer = NewRequest(Clinic, NewPatient("Del Patient"), 0, "TGLU", "TURE")
+        Dim Request As Integer = NewRequest(Clinic, NewPatient("Del ""Dee"" Patient"), 0, "TGLU", "TURE")
         Dim SampleNo As String = AddSample(Request, DBNull.Value)
         Dim Browser As New Site
         Browser.SignIn(Clinic)
@@ -194,8 +194,8 @@ Public Class SampleCollectionTests
 
         Assert.Equal("Success", Browser.CallMethod("DeleteEntry", "Data", {Row}))
         Assert.Equal(0L, Scalar("SELECT count(*) FROM sample WHERE pr_slno = @p0 AND sub_pdcode = 'TURE'", Request))
-        Assert.Equal("wrong tube|TESTER|127.0.0.1|Lab Result 1.0.0.0 MSC|" & Date.Today.ToString("yyyy-MM-dd"),
-            CStr(Scalar("SELECT concat_ws('|', remarks, us_code, machine_name, app_name, smc_date::date) FROM sample_delete_log WHERE pr_slno = @p0", Request)))
+        Assert.Equal("Del ""Dee"" Patient|wrong tube|TESTER|127.0.0.1|Lab Result 1.0.0.0 MSC|" & Date.Today.ToString("yyyy-MM-dd"),
+            CStr(Scalar("SELECT concat_ws('|', ptc_name, remarks, us_code, machine_name, app_name, smc_date::date) FROM sample_delete_log WHERE pr_slno = @p0", Request)))
         Browser.PostBack("btdummy")
         Assert.Equal({SampleNo, ""}, Browser.Inputs().Where(Function(i) i.Name.Contains("txtSampleNo_")).Select(Function(i) i.Value))
 
