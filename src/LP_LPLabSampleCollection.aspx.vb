@@ -66,12 +66,12 @@ Partial Class LP_LPLabSampleCollection
                 Exit Sub
             End If
 
-            Dim PartId As String = ""
+            Dim PatientId As String = ""
 
             If txtID.Value.Trim.Length > 0 Then
-                PartId = txtID.Value
-                PartId = (New Cylaza.Mediware.CAS.Domain.PatientBLL).PatientNumberConvert(PartId)
-                txtID.Value = PartId
+                PatientId = txtID.Value
+                PatientId = (New Cylaza.Mediware.CAS.Domain.PatientBLL).PatientNumberConvert(PatientId)
+                txtID.Value = PatientId
             End If
 
             Dim Rejected As String = ""
@@ -93,7 +93,7 @@ Partial Class LP_LPLabSampleCollection
                 _genFn.RunScript(Me, "$('#ContentPlaceHolder1_RptBillDetails_chkAll').show();", True)
             End If
 
-            DtPendingReq = LPBLL.GetPendingProcedureRequestsForSampleGeneration(Session("LPRHCode"), Session("HoCode"), fdate, _ToDate, PartId.Replace("'", "''"), txtPatName.Value.Replace("'", "''"), txtmobileno.Value.Replace("'", "''"), txtrefclinicmrnno.Value.Replace("'", "''"), txtsampleno.Value.Replace("'", "''"), Rejected)
+            DtPendingReq = LPBLL.GetPendingProcedureRequestsForSampleGeneration(Session("LPRHCode"), Session("HoCode"), fdate, _ToDate, PatientId.Replace("'", "''"), txtPatName.Value.Replace("'", "''"), txtmobileno.Value.Replace("'", "''"), txtrefclinicmrnno.Value.Replace("'", "''"), txtsampleno.Value.Replace("'", "''"), Rejected)
             DtPendingReq = CheckIfSamplesFullyAccepted(DtPendingReq)
             Dim DtAllocatedSlno As New DataTable
             If DtPendingReq.Rows.Count > 0 Then
@@ -114,7 +114,7 @@ Partial Class LP_LPLabSampleCollection
             RptBillDetails.DataBind()
 
             Dim dt As New DataTable
-            dt = LPBLL.GetPendingProcedureRequestsForSampleGeneration(Session("LPRHCode"), Session("HoCode"), fdate, _ToDate, PartId.Replace("'", "''"), txtPatName.Value.Replace("'", "''"), txtmobileno.Value.Replace("'", "''"), txtrefclinicmrnno.Value.Replace("'", "''"), txtsampleno.Value.Replace("'", "''"), "Y")
+            dt = LPBLL.GetPendingProcedureRequestsForSampleGeneration(Session("LPRHCode"), Session("HoCode"), fdate, _ToDate, PatientId.Replace("'", "''"), txtPatName.Value.Replace("'", "''"), txtmobileno.Value.Replace("'", "''"), txtrefclinicmrnno.Value.Replace("'", "''"), txtsampleno.Value.Replace("'", "''"), "Y")
             If dt.Rows.Count > 0 Then
                 spnRejectCnt.InnerHtml = dt.Rows.Count
                 spnRejectCnt.Visible = True
@@ -303,7 +303,7 @@ Partial Class LP_LPLabSampleCollection
                         Dim bmcSlno As New ArrayList
                         bmcSlno.Clear()
                         Dim cnt As Integer = 1
-                        Dim [thRow] As New TableRow
+                        Dim trPatient As New TableRow
 
                         Dim btcell As New TableCell
                         Dim DoCode As String = ""
@@ -334,8 +334,8 @@ Partial Class LP_LPLabSampleCollection
                         btcell.ColumnSpan = "9"
 
                         btcell.Text = "<div style='float:left;'> <b>Patient ID </b>" & DtHead.Rows(i)("PT_NO") & " -  " & "</div>" & "<div style='margin-left: 5px;max-width:150px;overflow:hidden;text-overflow:ellipsis;float:left;' title='" & HttpUtility.HtmlEncode(DtHead.Rows(i)("PTC_NAME").ToString) & "'>" & HttpUtility.HtmlEncode(DtHead.Rows(i)("PTC_NAME").ToString) & "</div>"
-                        [thRow].Controls.Add(btcell)
-                        tbl.Controls.Add([thRow])
+                        trPatient.Controls.Add(btcell)
+                        tbl.Controls.Add(trPatient)
 
                         Dim DtFilter As New DataTable
                         Dim j As Integer = 0
@@ -358,31 +358,31 @@ Partial Class LP_LPLabSampleCollection
                                 tr1.Controls.Add(tdSlno)
 
 
-                                Dim td_Srvname As New TableCell
-                                td_Srvname.Style.Add("width", "10%")
-                                td_Srvname.Attributes.Add("valign", "top")
+                                Dim td_Sample As New TableCell
+                                td_Sample.Style.Add("width", "10%")
+                                td_Sample.Attributes.Add("valign", "top")
                                 Dim newsample As New Label
 
-                                Dim srvname As String = drData("Sample").ToString
-                                If srvname.Trim.Length > 10 Then
-                                    srvname = Left(srvname, 10).Trim + "..."
+                                Dim sampleAlias As String = drData("Sample").ToString
+                                If sampleAlias.Trim.Length > 10 Then
+                                    sampleAlias = Left(sampleAlias, 10).Trim + "..."
                                 End If
 
-                                newsample.Text = StrConv(srvname, VbStrConv.ProperCase)
+                                newsample.Text = StrConv(sampleAlias, VbStrConv.ProperCase)
                                 newsample.ID = "lblSample_" + CStr(SlNo)
                                 newsample.Attributes.Add("title", drData("Sample").ToString)
 
-                                td_Srvname.Controls.Add(newsample)
+                                td_Sample.Controls.Add(newsample)
 
-                                tr1.Controls.Add(td_Srvname)
-
-
-
-                                Dim td_Total As New TableCell
+                                tr1.Controls.Add(td_Sample)
 
 
-                                td_Total.Style.Add("width", "10%")
-                                td_Total.Attributes.Add("valign", "top")
+
+                                Dim td_Main As New TableCell
+
+
+                                td_Main.Style.Add("width", "10%")
+                                td_Main.Attributes.Add("valign", "top")
 
                                 Dim newMain As New HtmlGenericControl("div")
                                 Dim mainalias As String = drData("Main").ToString
@@ -397,15 +397,15 @@ Partial Class LP_LPLabSampleCollection
                                 newMain.ID = "lblMain_" + CStr(SlNo)
                                 newMain.Attributes.Add("title", drData("Main").ToString)
 
-                                td_Total.Controls.Add(newMain)
+                                td_Main.Controls.Add(newMain)
 
-                                tr1.Controls.Add(td_Total)
+                                tr1.Controls.Add(td_Main)
 
 
-                                Dim td_Allocated As New TableCell
-                                td_Allocated.Style.Add("width", "10%")
-                                td_Allocated.Attributes.Add("valign", "top")
-                                td_Allocated.Attributes.Add("class", "EnableSelection")
+                                Dim td_Sub As New TableCell
+                                td_Sub.Style.Add("width", "10%")
+                                td_Sub.Attributes.Add("valign", "top")
+                                td_Sub.Attributes.Add("class", "EnableSelection")
 
                                 Dim subTypDiv As New HtmlGenericControl("div")
                                 Dim subAlias As String = drData("Sub").ToString
@@ -420,12 +420,12 @@ Partial Class LP_LPLabSampleCollection
                                 subTypDiv.ID = "lblSub_" + CStr(SlNo)
                                 subTypDiv.Attributes.Add("title", drData("Sub").ToString)
 
-                                td_Allocated.Controls.Add(subTypDiv)
-                                tr1.Controls.Add(td_Allocated)
+                                td_Sub.Controls.Add(subTypDiv)
+                                tr1.Controls.Add(td_Sub)
 
-                                Dim td_Received As New TableCell
-                                td_Received.Style.Add("width", "10%")
-                                td_Received.Attributes.Add("valign", "top")
+                                Dim td_SampleNo As New TableCell
+                                td_SampleNo.Style.Add("width", "10%")
+                                td_SampleNo.Attributes.Add("valign", "top")
 
                                 Dim txtSlno As New TextBox
                                 If Not IsDBNull(drData("SMC_SLNO")) Then
@@ -439,7 +439,7 @@ Partial Class LP_LPLabSampleCollection
                                 txtSlno.Style.Add("box-shadow", "none")
                                 txtSlno.Style.Add("background", "white")
                                 txtSlno.ReadOnly = True
-                                td_Received.Controls.Add(txtSlno)
+                                td_SampleNo.Controls.Add(txtSlno)
 
                                 Dim myCheck As New HtmlInputCheckBox
 
@@ -462,9 +462,9 @@ Partial Class LP_LPLabSampleCollection
                                 myCheck.ID = "ChkGenSlno_" + CStr(SlNo)
                                 myCheck.Attributes.Add("class", "chkselall")
                                 myCheck.Style.Add("margin-bottom", "2px")
-                                td_Received.Controls.Add(myCheck)
+                                td_SampleNo.Controls.Add(myCheck)
 
-                                tr1.Controls.Add(td_Received)
+                                tr1.Controls.Add(td_SampleNo)
 
 
                                 Dim td_Duration As New TableCell
@@ -524,11 +524,11 @@ Partial Class LP_LPLabSampleCollection
                                 tdhidden.Controls.Add(hidsubpdcode)
 
 
-                                Dim hidbmcslno As New HtmlInputHidden
+                                Dim hidbmccount As New HtmlInputHidden
 
-                                hidbmcslno.ID = "hidbmccount_" + CStr(SlNo)
-                                hidbmcslno.Value = drData("PRN_ITEMSLNO").ToString
-                                tdhidden.Controls.Add(hidbmcslno)
+                                hidbmccount.ID = "hidbmccount_" + CStr(SlNo)
+                                hidbmccount.Value = drData("PRN_ITEMSLNO").ToString
+                                tdhidden.Controls.Add(hidbmccount)
 
 
                                 Dim SmcSlno As New HtmlInputHidden
@@ -642,7 +642,7 @@ Partial Class LP_LPLabSampleCollection
                     End If
                 Next
 
-                Dim HasSampleGenerated As Boolean = LPBLL.GenerateMutliSampleNumber(SampleList)
+                Dim HasSampleGenerated As Boolean = LPBLL.GenerateMultiSampleNumber(SampleList)
 
                 If HasSampleGenerated = True Then
                     _genFn.RunScript(Me, "ShowError('Info','Sample Number Generated Successfully.')", False)
@@ -747,7 +747,7 @@ Partial Class LP_LPLabSampleCollection
         Dim LabOutLetcode As String = ""
         Dim PrintType As String = ""
         Dim groupviewtype As Object
-        Dim LabPartyBLL As New LabPortalBLL
+        Dim LPBLL As New LabPortalBLL
         If IsNothing(System.Web.HttpContext.Current.Session("LbCode")) = True Then
             LabOutLetcode = (New LabResultBLL).GetLabOutLet(System.Web.HttpContext.Current.Session("HoCode").ToString().Trim).Trim
         Else
@@ -768,7 +768,7 @@ Partial Class LP_LPLabSampleCollection
 
             Dim dtSampleCont As New DataTable
 
-            dtSampleCont = LabPartyBLL.GetSampleDetails(LstbmdSlno.Item(0).ToString())
+            dtSampleCont = LPBLL.GetSampleDetails(LstbmdSlno.Item(0).ToString())
             If dtSampleCont.Rows.Count > 0 Then
                 Dim dvSample As DataView = New DataView(dtSampleCont)
                 For Each dict As Dictionary(Of String, String) In SubData
@@ -879,7 +879,7 @@ Partial Class LP_LPLabSampleCollection
 
             End If
 
-            Dim result As String = LabPartyBLL.SaveBarCodeData(BarCodeList)
+            Dim result As String = LPBLL.SaveBarCodeData(BarCodeList)
             If result.Trim.Length > 0 Then
                 Msg = result.Trim
             Else
@@ -893,7 +893,7 @@ Partial Class LP_LPLabSampleCollection
 
             Dim dtSampleCont As New DataTable
 
-            dtSampleCont = LabPartyBLL.GetSampleDetails(LstbmdSlno.Item(0).ToString())
+            dtSampleCont = LPBLL.GetSampleDetails(LstbmdSlno.Item(0).ToString())
             If dtSampleCont.Rows.Count > 0 Then
                 Dim dvSample As DataView = New DataView(dtSampleCont)
                 For Each dict As Dictionary(Of String, String) In SubData
@@ -1018,7 +1018,7 @@ Partial Class LP_LPLabSampleCollection
 
             End If
 
-            Dim result As String = LabPartyBLL.SaveBarCodeData(BarCodeList)
+            Dim result As String = LPBLL.SaveBarCodeData(BarCodeList)
             If result.Trim.Length > 0 Then
                 Msg = result.Trim
             Else
@@ -1035,7 +1035,7 @@ Partial Class LP_LPLabSampleCollection
         Dim resultMsg As String
         Dim Dtodata As New List(Of SampleCollectionDto)
         Dim gen As New GenFunction
-        Dim LabPartyBLL As New LabPortalBLL
+        Dim LPBLL As New LabPortalBLL
 
         Try
 
@@ -1065,7 +1065,7 @@ Partial Class LP_LPLabSampleCollection
 
                 Dtodata.Add(DtoItem)
             Next
-            Dim returns As Boolean = LabPartyBLL.DeleteSampleNumber(Dtodata)
+            Dim returns As Boolean = LPBLL.DeleteSampleNumber(Dtodata)
             If returns = True Then
                 resultMsg = "Success"
             Else

@@ -68,7 +68,7 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         ''' <summary>Gives the ticked tests of one request that share a sample type one new sample number.</summary>
-        Public Function GenerateMutliSampleNumber(ByVal Samples As List(Of SampleCollectionDto)) As Boolean
+        Public Function GenerateMultiSampleNumber(ByVal Samples As List(Of SampleCollectionDto)) As Boolean
             If Samples.Count = 0 Then Return False
             Using Connection As NpgsqlConnection = OpenConnection(), Transaction As NpgsqlTransaction = Connection.BeginTransaction()
                 Dim SampleTypes As New Dictionary(Of String, String)
