@@ -51,7 +51,7 @@ Partial Class LP_LPLabSampleCollection
     Public Sub LoadRequestDetails()
         Try
 
-            Dim DtPendingReq As New DataTable
+            Dim DtPendingReq As DataTable
             Dim DtBillDetails As DataTable
             Dim fdate As New DateTime
             Dim _ToDate As New DateTime
@@ -69,8 +69,7 @@ Partial Class LP_LPLabSampleCollection
             Dim PatientId As String = ""
 
             If txtID.Value.Trim.Length > 0 Then
-                PatientId = txtID.Value
-                PatientId = (New Cylaza.Mediware.CAS.Domain.PatientBLL).PatientNumberConvert(PatientId)
+                PatientId = (New PatientBLL).PatientNumberConvert(txtID.Value)
                 txtID.Value = PatientId
             End If
 
@@ -113,8 +112,7 @@ Partial Class LP_LPLabSampleCollection
             RptBillDetails.DataSource = DtAllocatedSlno
             RptBillDetails.DataBind()
 
-            Dim dt As New DataTable
-            dt = LPBLL.GetPendingProcedureRequestsForSampleGeneration(Session("LPRHCode"), Session("HoCode"), fdate, _ToDate, PatientId.Replace("'", "''"), txtPatName.Value.Replace("'", "''"), txtmobileno.Value.Replace("'", "''"), txtrefclinicmrnno.Value.Replace("'", "''"), txtsampleno.Value.Replace("'", "''"), "Y")
+            Dim dt As DataTable = LPBLL.GetPendingProcedureRequestsForSampleGeneration(Session("LPRHCode"), Session("HoCode"), fdate, _ToDate, PatientId.Replace("'", "''"), txtPatName.Value.Replace("'", "''"), txtmobileno.Value.Replace("'", "''"), txtrefclinicmrnno.Value.Replace("'", "''"), txtsampleno.Value.Replace("'", "''"), "Y")
             If dt.Rows.Count > 0 Then
                 spnRejectCnt.InnerHtml = dt.Rows.Count
                 spnRejectCnt.Visible = True
@@ -169,7 +167,7 @@ Partial Class LP_LPLabSampleCollection
         Dim LPBLL As New LabPortalBLL
         Try
             _genFn.CheckSession()
-            Dim DtHead As New DataTable
+            Dim DtHead As DataTable
             drHead = Nothing
             Dim Rejected As String = "N"
 
@@ -198,8 +196,7 @@ Partial Class LP_LPLabSampleCollection
 
                 Dim dv As New DataView(DtHead)
                 Dim DtBillHead As DataTable = dv.ToTable(True, "PT_NO", "PRD_DATE", "PROMASTSLNO", "SMC_SLNO")
-                Dim dv1 As New DataView(DtHead)
-                Dim DtSubDRs As DataTable = dv1.ToTable(True, "Sample", "Main", "Sub", "SMC_SLNO", "Dur_Type", "PROMASTSLNO", "PD_CODE", "TSC_PDCODESUB", "calcduration", "Duration", "PRN_ITEMSLNO", "LABOUTLET", "PT_NO", "PTC_NAME", "REFDOCCODE")
+                Dim DtSubDRs As DataTable = dv.ToTable(True, "Sample", "Main", "Sub", "SMC_SLNO", "Dur_Type", "PROMASTSLNO", "PD_CODE", "TSC_PDCODESUB", "calcduration", "Duration", "PRN_ITEMSLNO", "LABOUTLET", "PT_NO", "PTC_NAME", "REFDOCCODE")
 
                 DrawTest(DtSubDRs)
                 Dim SmcCnt As Integer = DtHead.Select("[PROMASTSLNO] IN (" & hidbmcslno.Value & ") AND [SMC_SLNO] IS NULL").Count
@@ -225,9 +222,8 @@ Partial Class LP_LPLabSampleCollection
             dRowReceived = 0
             dRowTotal = 0
         Catch ex As Exception
-            Dim oGenFn As New GenFunction
-            oGenFn.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-            oGenFn.RunScript(Me, "ShowError('Warning','Error on loading results ');", True)
+            _genFn.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFn.RunScript(Me, "ShowError('Warning','Error on loading results ');", True)
         End Try
     End Sub
     Private Sub DrawTest(ByVal DtData As DataTable, Optional ByVal DtSub As DataTable = Nothing)
@@ -301,7 +297,6 @@ Partial Class LP_LPLabSampleCollection
                 If Not IsNothing(DtHead) Then
                     For i As Integer = 0 To DtHead.Rows.Count - 1
                         Dim bmcSlno As New ArrayList
-                        bmcSlno.Clear()
                         Dim cnt As Integer = 1
                         Dim trPatient As New TableRow
 
@@ -314,8 +309,7 @@ Partial Class LP_LPLabSampleCollection
                         btcell.Style.Add("text-align", "left")
                         btcell.Style.Add("background-color", "#dddddd8f")
                         btcell.Attributes.Add("class", "EnableSelection HeadClass")
-                        Dim PatientId As Object
-                        PatientId = DtHead.Rows(i)("PT_NO")
+                        Dim PatientId As Object = DtHead.Rows(i)("PT_NO")
                         If Not IsDBNull(PatientId) Then
                             Dim PatientBLL As New PatientBLL
                             Dim DtPatient As DataTable = PatientBLL.GetPatientById(PatientId, "", "", "", "")
@@ -337,16 +331,14 @@ Partial Class LP_LPLabSampleCollection
                         trPatient.Controls.Add(btcell)
                         tbl.Controls.Add(trPatient)
 
-                        Dim DtFilter As New DataTable
                         Dim j As Integer = 0
                         Dim cb As Integer = 0
 
 
                         Dim TstCountArr As New ArrayList
-                        TstCountArr.Clear()
 
 
-                        DtFilter = DtData.Select("PROMASTSLNO='" & DtHead.Rows(i)("PROMASTSLNO").ToString & "'").CopyToDataTable
+                        Dim DtFilter As DataTable = DtData.Select("PROMASTSLNO='" & DtHead.Rows(i)("PROMASTSLNO").ToString & "'").CopyToDataTable
                         If Not IsNothing(DtFilter) Then
                             For Each drData As DataRow In DtFilter.Rows
                                 Dim tr1 As New TableRow
@@ -611,8 +603,7 @@ Partial Class LP_LPLabSampleCollection
         Try
             If ValidatePage() = True Then
                 Dim SampleList As New List(Of SampleCollectionDto)
-                Dim tbl As New Table
-                tbl = CType(plhtests.FindControl("tblRequestDetails"), Table)
+                Dim tbl As Table = CType(plhtests.FindControl("tblRequestDetails"), Table)
                 Dim DthHead As DataTable = ViewState("HeaderTable")
                 If IsNothing(DthHead) Then
                     _genFn.RunScript(Me, "ShowError('Warning','No selection found');", False)
@@ -621,8 +612,7 @@ Partial Class LP_LPLabSampleCollection
                 Dim Totcnt As Double = Val(ViewState("TotalCount"))
                 For row As Integer = 1 To Totcnt - 1
                     Dim sampleDto As New SampleCollectionDto
-                    Dim chk As New HtmlInputCheckBox
-                    chk = CType(tbl.FindControl("ChkGenSlno_" + CStr(row)), HtmlInputCheckBox)
+                    Dim chk As HtmlInputCheckBox = CType(tbl.FindControl("ChkGenSlno_" + CStr(row)), HtmlInputCheckBox)
                     If chk.Checked = True Then
                         sampleDto.BillSlno = CType(tbl.FindControl("hidpr_slno_" + CStr(row)), HtmlInputHidden).Value
                         sampleDto.MainPdCode = CType(tbl.FindControl("hidMainpdcode_" + CStr(row)), HtmlInputHidden).Value
@@ -674,8 +664,7 @@ Partial Class LP_LPLabSampleCollection
     Private Function ValidatePage() As Boolean
         Dim CheckSel As New ArrayList
 
-        Dim tbl As New Table
-        tbl = CType(plhtests.FindControl("tblRequestDetails"), Table)
+        Dim tbl As Table = CType(plhtests.FindControl("tblRequestDetails"), Table)
         Dim DthHead As DataTable = ViewState("HeaderTable")
 
         If IsNothing(DthHead) Then
@@ -685,10 +674,7 @@ Partial Class LP_LPLabSampleCollection
         Dim Totcnt As Double = Val(ViewState("TotalCount"))
 
         For row As Integer = 1 To Totcnt - 1
-            Dim chk As HtmlInputCheckBox
-
-
-            chk = CType(tbl.FindControl("ChkGenSlno_" + CStr(row)), HtmlInputCheckBox)
+            Dim chk As HtmlInputCheckBox = CType(tbl.FindControl("ChkGenSlno_" + CStr(row)), HtmlInputCheckBox)
             If chk.Checked = False Then
                 CheckSel.Add(1)
             End If
@@ -702,13 +688,13 @@ Partial Class LP_LPLabSampleCollection
         Return True
     End Function
     Private Function CheckIfSamplesFullyAccepted(DtBillDetails As DataTable) As DataTable
-        Dim DtPendingReq As New DataTable
+        Dim DtPendingReq As DataTable
         Dim SampleCollectionBLL As New SampleCollectionBLL
         Dim LPBLL As New LabPortalBLL
 
         Try
             _genFn.CheckSession()
-            Dim DTTest As New DataTable
+            Dim DTTest As DataTable
             Dim recs As New List(Of DataRow)
             Dim Rejected As String = ""
 
@@ -717,8 +703,7 @@ Partial Class LP_LPLabSampleCollection
             End If
             If DtBillDetails.Rows.Count > 0 Then
                 For Each dr As DataRow In DtBillDetails.Rows
-                    Dim PrSlNo As String = ""
-                    PrSlNo = PrSlNo & "'" & dr("PR_SLNO").ToString.Replace("'", "''") & "'"
+                    Dim PrSlNo As String = "'" & dr("PR_SLNO").ToString.Replace("'", "''") & "'"
 
                     DTTest = LPBLL.GetPendingproceduresDetails(PrSlNo, Session("HoCode"), Session("LPRHCode"), Rejected)
                     If DTTest.Rows.Count <= 0 Then
@@ -732,8 +717,7 @@ Partial Class LP_LPLabSampleCollection
             End If
             DtPendingReq = DtBillDetails
         Catch ex As Exception
-            Dim _GF As New GenFunction
-            _GF.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFn.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             DtPendingReq = Nothing
         End Try
         Return DtPendingReq
@@ -756,8 +740,7 @@ Partial Class LP_LPLabSampleCollection
         groupviewtype = (New LabResultBLL).GetLabParameter(System.Web.HttpContext.Current.Session("HoCode"), LabOutLetcode)
 
         PrintType = groupviewtype.GroupwiseView
-        Dim FlagBarcodeSample As Integer = 0
-        FlagBarcodeSample = ConfigurationManager.AppSettings("LabResultBarcodeBasedonSample")
+        Dim FlagBarcodeSample As Integer = ConfigurationManager.AppSettings("LabResultBarcodeBasedonSample")
         If IsNothing(FlagBarcodeSample) = True Then
             FlagBarcodeSample = 0
         End If
@@ -766,14 +749,12 @@ Partial Class LP_LPLabSampleCollection
 
             Dim LstbmdSlno As List(Of String) = SubData.Where(Function(dict) dict.ContainsKey("BmcSl")).Select(Function(dict) dict("BmcSl")).Distinct().ToList()
 
-            Dim dtSampleCont As New DataTable
-
-            dtSampleCont = LPBLL.GetSampleDetails(LstbmdSlno.Item(0).ToString())
+            Dim dtSampleCont As DataTable = LPBLL.GetSampleDetails(LstbmdSlno(0))
             If dtSampleCont.Rows.Count > 0 Then
                 Dim dvSample As DataView = New DataView(dtSampleCont)
                 For Each dict As Dictionary(Of String, String) In SubData
                     Dim BarCodeDto As New SampleCollectionPrintDto
-                    Dim dtSam As DataTable = dvSample.ToTable(True, "PT_NO", "PTC_NAME", "BMD_DATE", "PTN_YEARAGE", "PTN_MONTHAGE", "PTN_DAYAGE", "PTC_SEX", "BMC_SLNO", "BM_NO", "BMC_CACR", "Prefix", "BMC_IPOP", "PGC_ALIAS", "SMC_DATE", "PDC_BARCODECHAR", "DOC_NAME", "PTC_SERVNO").Select("[BMC_SLNO]='" & dict("BmcSlno").ToString.Trim & "'").CopyToDataTable
+                    Dim dtSam As DataTable = dvSample.ToTable(True, "PT_NO", "PTC_NAME", "BMD_DATE", "PTN_YEARAGE", "PTN_MONTHAGE", "PTN_DAYAGE", "PTC_SEX", "BMC_SLNO", "BM_NO", "BMC_CACR", "Prefix", "BMC_IPOP", "PGC_ALIAS", "SMC_DATE", "PDC_BARCODECHAR", "DOC_NAME", "PTC_SERVNO").Select("[BMC_SLNO]='" & dict("BmcSlno").Trim & "'").CopyToDataTable
                     Dim Gender As String = ""
 
                     Dim age As String = ""
@@ -861,10 +842,10 @@ Partial Class LP_LPLabSampleCollection
                     BarCodeDto.Age = age
                     BarCodeDto.BillType = Billtype
                     BarCodeDto.Gender = Gender
-                    BarCodeDto.NoCopy = dict("PrintQty").ToString().Trim
-                    BarCodeDto.Ptno = If(IsDBNull(dtSam.Rows(0)("PT_NO").ToString()), "", dtSam.Rows(0)("PT_NO").ToString())
+                    BarCodeDto.NoCopy = dict("PrintQty").Trim
+                    BarCodeDto.Ptno = dtSam.Rows(0)("PT_NO").ToString()
                     BarCodeDto.Ptname = dtSam.Rows(0)("Prefix").ToString() & "." & dtSam.Rows(0)("PTC_NAME").ToString()
-                    BarCodeDto.SampleNo = dict("SampleNo").ToString().Trim
+                    BarCodeDto.SampleNo = dict("SampleNo").Trim
                     BarCodeDto.Bilno = dtSam.Rows(0)("BM_NO").ToString()
                     BarCodeDto.UserCode = System.Web.HttpContext.Current.Session("UserCode").ToString().Trim()
                     BarCodeDto.PType = PatType
@@ -891,14 +872,11 @@ Partial Class LP_LPLabSampleCollection
 
             Dim LstbmdSlno As List(Of String) = SubData.Where(Function(dict) dict.ContainsKey("BmcSl")).Select(Function(dict) dict("BmcSl")).Distinct().ToList()
 
-            Dim dtSampleCont As New DataTable
-
-            dtSampleCont = LPBLL.GetSampleDetails(LstbmdSlno.Item(0).ToString())
+            Dim dtSampleCont As DataTable = LPBLL.GetSampleDetails(LstbmdSlno(0))
             If dtSampleCont.Rows.Count > 0 Then
                 Dim dvSample As DataView = New DataView(dtSampleCont)
                 For Each dict As Dictionary(Of String, String) In SubData
-                    Dim BarCodeDto As New SampleCollectionPrintDto
-                    Dim dtSam As DataTable = dvSample.ToTable(True, "PT_NO", "PTC_NAME", "BMD_DATE", "PTN_YEARAGE", "PTN_MONTHAGE", "PTN_DAYAGE", "PTC_SEX", "BMC_SLNO", "BM_NO", "BMC_CACR", "Prefix", "BMC_IPOP", "PGC_ALIAS", "SMC_DATE", "PDC_BARCODECHAR", "DOC_NAME", "PTC_SERVNO").Select("[BMC_SLNO]='" & dict("BmcSlno").ToString.Trim & "'").CopyToDataTable
+                    Dim dtSam As DataTable = dvSample.ToTable(True, "PT_NO", "PTC_NAME", "BMD_DATE", "PTN_YEARAGE", "PTN_MONTHAGE", "PTN_DAYAGE", "PTC_SEX", "BMC_SLNO", "BM_NO", "BMC_CACR", "Prefix", "BMC_IPOP", "PGC_ALIAS", "SMC_DATE", "PDC_BARCODECHAR", "DOC_NAME", "PTC_SERVNO").Select("[BMC_SLNO]='" & dict("BmcSlno").Trim & "'").CopyToDataTable
                     Dim dtSampleCol As DataTable = dvSample.ToTable(True, "SM_CODE")
                     Dim Gender As String = ""
                     Dim AlSampleCode As ArrayList
@@ -987,7 +965,7 @@ Partial Class LP_LPLabSampleCollection
 
 
                     For Each dr As DataRow In dtSampleCol.Rows
-                        BarCodeDto = New SampleCollectionPrintDto
+                        Dim BarCodeDto As New SampleCollectionPrintDto
                         Dim alphdr() As DataRow
                         Dim AlChar As String = ""
                         alphdr = dtSampleCont.Select("[SM_CODE]='" & dr("SM_CODE") & "'")
@@ -998,10 +976,10 @@ Partial Class LP_LPLabSampleCollection
                         BarCodeDto.Age = age
                         BarCodeDto.BillType = Billtype
                         BarCodeDto.Gender = Gender
-                        BarCodeDto.NoCopy = dict("PrintQty").ToString().Trim
-                        BarCodeDto.Ptno = If(IsDBNull(dtSam.Rows(0)("PT_NO").ToString()), "", dtSam.Rows(0)("PT_NO").ToString())
+                        BarCodeDto.NoCopy = dict("PrintQty").Trim
+                        BarCodeDto.Ptno = dtSam.Rows(0)("PT_NO").ToString()
                         BarCodeDto.Ptname = dtSam.Rows(0)("Prefix").ToString() & "." & dtSam.Rows(0)("PTC_NAME").ToString()
-                        BarCodeDto.SampleNo = dict("SampleNo").ToString().Trim
+                        BarCodeDto.SampleNo = dict("SampleNo").Trim
                         BarCodeDto.Bilno = dtSam.Rows(0)("BM_NO").ToString()
                         BarCodeDto.UserCode = System.Web.HttpContext.Current.Session("UserCode").ToString().Trim()
                         BarCodeDto.PType = PatType
@@ -1045,22 +1023,22 @@ Partial Class LP_LPLabSampleCollection
 
                 Dim DtoItem As New SampleCollectionDto
 
-                DtoItem.BillSlno = dict("BillSlno").Trim().ToString() ' HidBmcSLno
-                DtoItem.MainPdCode = dict("MainPdCode").Trim().ToString() 'PdCode
-                DtoItem.SubPdCode = dict("SubPdCode").Trim().ToString() 'sPdCode
+                DtoItem.BillSlno = dict("BillSlno").Trim() ' HidBmcSLno
+                DtoItem.MainPdCode = dict("MainPdCode").Trim() 'PdCode
+                DtoItem.SubPdCode = dict("SubPdCode").Trim() 'sPdCode
                 DtoItem.UserCode = System.Web.HttpContext.Current.Session("UserCode").ToString().Trim()
                 DtoItem.MultiHospitalCode = System.Web.HttpContext.Current.Session("HoCode").ToString().Trim()
-                DtoItem.BillCnt = dict("BillCnt").Trim().ToString() 'PrnItemSlno
-                DtoItem.SampleNo = dict("SampleNo").Trim().ToString() 'SampleNo
+                DtoItem.BillCnt = dict("BillCnt").Trim() 'PrnItemSlno
+                DtoItem.SampleNo = dict("SampleNo").Trim() 'SampleNo
                 DtoItem.UserName = Environment.UserName
                 DtoItem.UserDomainName = Environment.UserDomainName
                 DtoItem.MachineName = gen.GetClientIPAddress
-                DtoItem.Remarks = dict("Remarks").Trim().ToString() 'Remarks
-                DtoItem.PatientName = dict("PatientName").Trim().ToString() 'PatientName
-                DtoItem.PatientID = dict("PatientID").Trim().ToString() 'PatientID
-                gen.ConvertToDate(dict("Sampledate").Trim().ToString(), DtoItem.Sampledate, "dd/MM/yyyy hh:mm:ss tt") 'Sampledate
+                DtoItem.Remarks = dict("Remarks").Trim() 'Remarks
+                DtoItem.PatientName = dict("PatientName").Trim() 'PatientName
+                DtoItem.PatientID = dict("PatientID").Trim() 'PatientID
+                gen.ConvertToDate(dict("Sampledate").Trim(), DtoItem.Sampledate, "dd/MM/yyyy hh:mm:ss tt") 'Sampledate
                 DtoItem.AppName = "Lab Result " & AssemblyInfo.GetVersionNumber() & " MSC"
-                DtoItem.SampleName = dict("SampleName").Trim().ToString()
+                DtoItem.SampleName = dict("SampleName").Trim()
 
 
                 Dtodata.Add(DtoItem)
@@ -1082,12 +1060,10 @@ Partial Class LP_LPLabSampleCollection
 
     Protected Sub btnRegenerate_ServerClick(sender As Object, e As EventArgs) Handles btnRegenerate.ServerClick
 
-        Dim genFn As New GenFunction
         Try
             Dim lPBLL As New LabPortalBLL
             Dim billingDtoList As List(Of LabBillingDto) = New List(Of LabBillingDto)
-            Dim dtReferenceHospital As New DataTable
-            dtReferenceHospital = lPBLL.GetReferenceHospital(Session("LPRHCode"))
+            Dim dtReferenceHospital As DataTable = lPBLL.GetReferenceHospital(Session("LPRHCode"))
             Dim RhCode As String = ""
             If dtReferenceHospital IsNot Nothing Then
                 If dtReferenceHospital.Rows.Count > 0 Then
@@ -1096,8 +1072,7 @@ Partial Class LP_LPLabSampleCollection
             End If
 
 
-            Dim tbl As New Table
-            tbl = CType(plhtests.FindControl("tblRequestDetails"), Table)
+            Dim tbl As Table = CType(plhtests.FindControl("tblRequestDetails"), Table)
             Dim DthHead As DataTable = ViewState("HeaderTable")
 
             If IsNothing(DthHead) Then
@@ -1110,8 +1085,7 @@ Partial Class LP_LPLabSampleCollection
 
             For row As Double = 1 To Totcnt - 1
                 Dim BilDto As New LabBillingDto
-                Dim chk As New HtmlInputCheckBox
-                chk = CType(tbl.FindControl("ChkGenSlno_" + CStr(row)), HtmlInputCheckBox)
+                Dim chk As HtmlInputCheckBox = CType(tbl.FindControl("ChkGenSlno_" + CStr(row)), HtmlInputCheckBox)
                 If chk.Checked = True Then
                     If MasterType <> CType(tbl.FindControl("hidMainpdcode_" + CStr(row)), HtmlInputHidden).Value Then
                         BilDto.DO_CODE = lPBLL.FillDefaultDoctor()
@@ -1136,17 +1110,17 @@ Partial Class LP_LPLabSampleCollection
                 End If
             Next
             If lPBLL.SaveBillingDetail("", billingDtoList, DtlCode) = "" Then
-                genFn.RunScript(Me, "ShowError('Error','Please select a procedure')", False)
+                _genFn.RunScript(Me, "ShowError('Error','Please select a procedure')", False)
                 Exit Sub
             End If
-            genFn.RunScript(Me, "ShowError('Info','Data Saved Successfully');", False)
+            _genFn.RunScript(Me, "ShowError('Info','Data Saved Successfully');", False)
             LoadRequestDetails()
             plhtests.Controls.Clear()
             LoadDetlRep()
 
         Catch ex As Exception
-            genFn.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-            genFn.RunScript(Me, "ShowError('Error','Failed to Save Data');", False)
+            _genFn.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFn.RunScript(Me, "ShowError('Error','Failed to Save Data');", False)
         End Try
     End Sub
 End Class
